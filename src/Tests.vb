@@ -1,0 +1,45 @@
+Imports Base32, NUnit.Framework, System.Security.Cryptography, System.Text
+
+Public Class Tests
+
+    <Test>
+    Sub Encoder()
+        For index As Integer = 0 To 100
+            ' Index 0 draws 5 characters from codes 48-122; index 100 draws 105 from codes
+            ' 148-222, which UTF-8 stores as two bytes each.
+            Dim txt As String = CreateRandomPassword(index + 5, index + 48, index + 122)
+            Dim base As String = RFC4648.Encode(Encoding.UTF8.GetBytes(txt))
+
+            TestContext.WriteLine(txt & " : " & base)
+
+            Dim b32 As Byte() = RFC4648.Decode(base)
+            Assert.IsTrue(b32.SequenceEqual(Encoding.UTF8.GetBytes(txt)))
+        Next
+    End Sub
+
+    Public Function CreateRandomPassword(Len As String, Optional FromCharCode As UInteger = 51, Optional ToCharCode As UInteger = 126, Optional ExcludeChars As String = "<>") As String
+
+        Dim Pass As StringBuilder = New StringBuilder
+        Dim RandomIndex As Integer, Charactor As Char
+        While Pass.Length < Len
+            RandomIndex = FromCharCode + GetRandomInteger(ToCharCode - FromCharCode)
+            Charactor = ChrW(RandomIndex)
+            If Not ExcludeChars.Contains(Charactor) Then
+                Pass.Append(Charactor)
+            End If
+        End While
+
+        Return Pass.ToString
+    End Function
+
+    Public Function GetRandomInteger(MaxValue As Integer) As Integer
+
+        Dim RandomArray As Byte() = New Byte(3) {}
+        Dim RandomFactory As RNGCryptoServiceProvider = New RNGCryptoServiceProvider
+        RandomFactory.GetBytes(RandomArray)
+        ' The ratio lies between 0 and 1 and is rounded on return, so results span 0 to MaxValue
+        ' inclusive and ToCharCode itself can be drawn.
+        Return Math.Abs(BitConverter.ToInt32(RandomArray, 0)) / Int32.MaxValue * MaxValue
+    End Function
+
+End Class
