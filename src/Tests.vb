@@ -17,6 +17,20 @@ Public Class Tests
         Next
     End Sub
 
+    <Test>
+    Sub Vectors()
+        Dim Pairs As String() = {"", "", "f", "MY======", "fo", "MZXQ====", "foo", "MZXW6===", "foob", "MZXW6YQ=", "fooba", "MZXW6YTB", "foobar", "MZXW6YTBOI======"}
+        For index As Integer = 0 To Pairs.Length - 1 Step 2
+            Assert.AreEqual(Pairs(index + 1), RFC4648.Encode(Encoding.UTF8.GetBytes(Pairs(index))))
+            Assert.AreEqual(Pairs(index), Encoding.UTF8.GetString(RFC4648.Decode(Pairs(index + 1))))
+        Next
+    End Sub
+
+    <Test>
+    Sub InvalidCharacter()
+        Assert.Throws(Of FormatException)(Sub() RFC4648.Decode("MZ1W6==="))
+    End Sub
+
     Public Function CreateRandomPassword(Len As String, Optional FromCharCode As UInteger = 51, Optional ToCharCode As UInteger = 126, Optional ExcludeChars As String = "<>") As String
 
         Dim Pass As StringBuilder = New StringBuilder
