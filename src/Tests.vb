@@ -51,6 +51,7 @@ Public Class Tests
         Dim RandomArray As Byte() = New Byte(3) {}
         Dim RandomFactory As RNGCryptoServiceProvider = New RNGCryptoServiceProvider
         RandomFactory.GetBytes(RandomArray)
+        RandomFactory.Dispose()
         ' The ratio lies between 0 and 1 and is rounded on return, so results span 0 to MaxValue
         ' inclusive and ToCharCode itself can be drawn.
         Return Math.Abs(BitConverter.ToInt32(RandomArray, 0)) / Int32.MaxValue * MaxValue
