@@ -31,7 +31,7 @@ Public Class Tests
         Assert.Throws(Of FormatException)(Sub() RFC4648.Decode("MZ1W6==="))
     End Sub
 
-    Public Function CreateRandomPassword(Len As String, Optional FromCharCode As UInteger = 51, Optional ToCharCode As UInteger = 126, Optional ExcludeChars As String = "<>") As String
+    Public Function CreateRandomPassword(Len As Integer, Optional FromCharCode As UInteger = 51, Optional ToCharCode As UInteger = 126, Optional ExcludeChars As String = "<>") As String
 
         Dim Pass As StringBuilder = New StringBuilder
         Dim RandomIndex As Integer, Charactor As Char
