@@ -34,12 +34,12 @@ Public Class Tests
     Public Function CreateRandomPassword(Len As Integer, Optional FromCharCode As UInteger = 51, Optional ToCharCode As UInteger = 126, Optional ExcludeChars As String = "<>") As String
 
         Dim Pass As StringBuilder = New StringBuilder
-        Dim RandomIndex As Integer, Charactor As Char
+        Dim RandomIndex As Integer, Character As Char
         While Pass.Length < Len
             RandomIndex = FromCharCode + GetRandomInteger(ToCharCode - FromCharCode)
-            Charactor = ChrW(RandomIndex)
-            If Not ExcludeChars.Contains(Charactor) Then
-                Pass.Append(Charactor)
+            Character = ChrW(RandomIndex)
+            If Not ExcludeChars.Contains(Character) Then
+                Pass.Append(Character)
             End If
         End While
 
