@@ -12,8 +12,8 @@ Public Class Tests
 
             TestContext.WriteLine(txt & " : " & base)
 
-            Dim b32 As Byte() = RFC4648.Decode(base)
-            Assert.IsTrue(b32.SequenceEqual(Encoding.UTF8.GetBytes(txt)))
+            Dim decoded As Byte() = RFC4648.Decode(base)
+            Assert.IsTrue(decoded.SequenceEqual(Encoding.UTF8.GetBytes(txt)))
         Next
     End Sub
 
